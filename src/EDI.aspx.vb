@@ -353,7 +353,7 @@ Partial Public Class Inventory_EDI
     ''' Same flow as the other overload, but the FTP settings come from the caller and there is no
     ''' size check.
     ''' </summary>
-    Function sendDataToFTPServer(ByVal file_folder As String, ByVal file_name As String, ByVal ftp_server As String, ByVal ftp_user As String, ByVal ftp_pass As String, ByVal ftp_folder As String, ByVal result_text As String) As Boolean
+    Function sendDataToFTPServer(ByVal file_folder As String, ByVal file_name As String, ByVal ftp_server As String, ByVal ftp_user As String, ByVal ftp_pass As String, ByVal ftp_folder As String, ByRef result_text As String) As Boolean
         Dim result_flag As Boolean
         Dim sendto_file As String
         'var

@@ -380,13 +380,13 @@ Partial Public Class Inventory_EDI
     End Function
 
     ''' <summary>
-    ''' Guards the send paths against file names that leave App_Data. Leading slashes are trimmed so
+    ''' Guards the send and download paths against file names that leave App_Data. Leading slashes are trimmed so
     ''' Path.Combine cannot treat a part as rooted and drop the base. GetFullPath resolves "..", so
     ''' a folder of "..\x" resolves outside and fails. Null or empty parts count as empty, so
     ''' App_Data itself passes.
     ''' </summary>
-    Private Function IsInsideAppData(ByVal file_folder As String, ByVal file_name As String) As Boolean
-        Dim base_path As String = IO.Path.GetFullPath(Server.MapPath("~/App_Data/"))
+    Friend Shared Function IsInsideAppData(ByVal file_folder As String, ByVal file_name As String) As Boolean
+        Dim base_path As String = IO.Path.GetFullPath(HttpContext.Current.Server.MapPath("~/App_Data/"))
         ' The trailing separator keeps a sibling folder such as "App_DataX" from matching the
         ' prefix test.
         If Not base_path.EndsWith(IO.Path.DirectorySeparatorChar.ToString()) Then

@@ -162,4 +162,15 @@ Public Class EdiTests
         Assert.Contains(FailedAlert, page)
         Assert.Contains("<span id=""results""></span>", page)
     End Sub
+
+    <Fact>
+    Sub AListedFileDownloadsAndNothingOutsideAppDataDoes()
+        Dim row = AddRow(7, 0, Today, folder)
+        Dim header = AddFile(folder, row.Doc & "_H.txt")
+        Dim response = Fetch(Link(GetPage("EDI.aspx"), "DownloadFile.aspx\?file_name=" & row.Doc & "_H.txt&"))
+
+        Assert.Equal(header, response.Content.ReadAsByteArrayAsync().Result)
+        Assert.Equal(row.Doc & "_H.txt", response.Content.Headers.ContentDisposition.FileName)
+        Assert.Equal(HttpStatusCode.NotFound, Fetch("DownloadFile.aspx?file_name=Web.config&file_folder=../").StatusCode)
+    End Sub
 End Class

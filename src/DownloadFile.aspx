@@ -1,0 +1,1 @@
+<%@ Page Language="vb" AutoEventWireup="false" CodeBehind="DownloadFile.aspx.vb" Inherits="Inventory_DownloadFile" %>

@@ -14,7 +14,7 @@ Module Site
     Public ReadOnly AppData As String = Path.Combine(Src, "App_Data")
 
     Function Fetch(ByVal url As String) As HttpResponseMessage
-        Return Client.GetAsync(WebUtility.HtmlDecode(url)).Result
+        Return Client.GetAsync(url).Result
     End Function
 
     Function GetPage(ByVal url As String) As String

@@ -38,16 +38,10 @@ Namespace POSMySQL.POSControl
         Shared Function Document_GetFileSizeFromFTP(ByVal ftp_url As String, ByVal ftp_folder As String, ByVal ftp_user As String, ByVal ftp_pass As String, ByVal file_name As String, ByVal result_text As String) As Long
             Try
                 Dim request As FtpWebRequest = CreateRequest(ftp_url, ftp_folder, ftp_user, ftp_pass, file_name, WebRequestMethods.Ftp.DownloadFile)
-                Dim size As Long = 0
-                Dim buffer(8191) As Byte
-                Using response As WebResponse = request.GetResponse(), stream As IO.Stream = response.GetResponseStream()
-                    Dim read As Integer = stream.Read(buffer, 0, buffer.Length)
-                    While read > 0
-                        size += read
-                        read = stream.Read(buffer, 0, buffer.Length)
-                    End While
+                Using response As WebResponse = request.GetResponse(), stream As IO.Stream = response.GetResponseStream(), copy As New IO.MemoryStream()
+                    stream.CopyTo(copy)
+                    Return copy.Length
                 End Using
-                Return size
             Catch ex As Exception
                 Return -1
             End Try

@@ -97,8 +97,7 @@ Partial Public Class Inventory_EDI
                 RdoDocs_DdlMonth.SelectedValue = Now.Month
                 RdoDocs_DdlYear.SelectedValue = Now.Year
 
-                Dim start_dept As String = getElectroniDataInterchange()
-                results.Text = start_dept
+                results.Text = getElectroniDataInterchange()
             End If
         Catch ex As Exception
             ' Any exception from loading, listing or sending ends here. The results label keeps
@@ -244,8 +243,7 @@ Partial Public Class Inventory_EDI
     End Sub
 
     Protected Sub ddl_status_SelectedIndexChanged(sender As Object, e As EventArgs) Handles ddl_status.SelectedIndexChanged
-        Dim start_dept As String = getElectroniDataInterchange()
-        results.Text = start_dept
+        results.Text = getElectroniDataInterchange()
     End Sub
 
     ''' <summary>
@@ -399,7 +397,6 @@ Partial Public Class Inventory_EDI
     End Function
 
     Protected Sub btn_search_Click(sender As Object, e As EventArgs) Handles btn_search.Click
-        Dim start_dept As String = getElectroniDataInterchange()
-        results.Text = start_dept
+        results.Text = getElectroniDataInterchange()
     End Sub
 End Class

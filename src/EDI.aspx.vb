@@ -17,7 +17,7 @@ Partial Public Class Inventory_EDI
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Try
             objCnn = objDB.EstablishConnection()
-            ' The send actions arrive as GET links built by getElectroniDataInterchange. Reloading
+            ' The send actions arrive as GET links built by getElectronicDataInterchange. Reloading
             ' such a URL runs the send again and rewrites the log row.
             If Not IsPostBack Then
                 If (Request.QueryString("action") IsNot Nothing) Then
@@ -97,7 +97,7 @@ Partial Public Class Inventory_EDI
                 RdoDocs_DdlMonth.SelectedValue = Now.Month
                 RdoDocs_DdlYear.SelectedValue = Now.Year
 
-                results.Text = getElectroniDataInterchange()
+                results.Text = getElectronicDataInterchange()
             End If
         Catch ex As Exception
             ' Any exception from loading, listing or sending ends here. The results label keeps
@@ -105,7 +105,7 @@ Partial Public Class Inventory_EDI
             ClientScript.RegisterStartupScript(Me.[GetType](), "myalert", "alert('!! ระบบส่งข้อมูลไม่สำเสร็จ');", True)
         End Try
     End Sub
-    Function getElectroniDataInterchange() As String
+    Function getElectronicDataInterchange() As String
         Dim dt As New DataTable
         Dim sql As String = ""
         Dim wh_log_status As String = ""
@@ -243,7 +243,7 @@ Partial Public Class Inventory_EDI
     End Sub
 
     Protected Sub ddl_status_SelectedIndexChanged(sender As Object, e As EventArgs) Handles ddl_status.SelectedIndexChanged
-        results.Text = getElectroniDataInterchange()
+        results.Text = getElectronicDataInterchange()
     End Sub
 
     ''' <summary>
@@ -397,6 +397,6 @@ Partial Public Class Inventory_EDI
     End Function
 
     Protected Sub btn_search_Click(sender As Object, e As EventArgs) Handles btn_search.Click
-        results.Text = getElectroniDataInterchange()
+        results.Text = getElectronicDataInterchange()
     End Sub
 End Class

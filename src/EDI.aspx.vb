@@ -253,10 +253,10 @@ Partial Public Class Inventory_EDI
     ''' </summary>
     Function sendDataToFTPServer(ByVal file_folder As String, ByVal file_name As String, ByVal result_text As String) As Boolean
         Dim result_flag As Boolean
-        Dim sendto_file As String
+        Dim ftp_url As String
         'var
         Dim config_text As String = ""
-        Dim file_detail_path As String
+        Dim local_folder As String
         Dim ftp_server As String
         Dim ftp_folder As String
         Dim ftp_user As String
@@ -312,9 +312,9 @@ Partial Public Class Inventory_EDI
 
         result_flag = False
         If ftp_server <> "" And ftp_user <> "" And ftp_pass <> "" And ftp_folder <> "" And IsInsideAppData(file_folder, file_name) Then
-            sendto_file = "ftp://" & ftp_server & "/"
-            file_detail_path = Server.MapPath("~/App_Data//" & file_folder & "/")
-            If Documents.Document_GetFileFromFTP(sendto_file, ftp_folder, ftp_user, ftp_pass, file_name, file_detail_path, Documents.FTPOption.FTP_DEFAULT, result_text) Then
+            ftp_url = "ftp://" & ftp_server & "/"
+            local_folder = Server.MapPath("~/App_Data//" & file_folder & "/")
+            If Documents.Document_GetFileFromFTP(ftp_url, ftp_folder, ftp_user, ftp_pass, file_name, local_folder, Documents.FTPOption.FTP_DEFAULT, result_text) Then
                 ' ตรวจสอบขนาด File ที่โอนถ้าเป็น 0 ให้ทำสำเนาใหม่
                 Dim file_size As Long
                 Dim ftp_file_size As Long
@@ -322,9 +322,9 @@ Partial Public Class Inventory_EDI
                 file_size = file_info.Length
                 ' Any size mismatch, not only zero, triggers exactly one repeat of the transfer.
                 ' Only the repeat's result sets the status, and the size is not checked again.
-                ftp_file_size = Documents.Document_GetFileSizeFromFTP(sendto_file, ftp_folder, ftp_user, ftp_pass, file_name, sendto_file)
+                ftp_file_size = Documents.Document_GetFileSizeFromFTP(ftp_url, ftp_folder, ftp_user, ftp_pass, file_name, ftp_url)
                 If file_size <> ftp_file_size Then
-                    If Documents.Document_GetFileFromFTP(sendto_file, ftp_folder, ftp_user, ftp_pass, file_name, file_detail_path, Documents.FTPOption.FTP_DEFAULT, result_text) Then
+                    If Documents.Document_GetFileFromFTP(ftp_url, ftp_folder, ftp_user, ftp_pass, file_name, local_folder, Documents.FTPOption.FTP_DEFAULT, result_text) Then
                         ' Status 1 marks the row sent. Status 99 with the escaped error text marks
                         ' it failed.
                         objDB.sqlExecute("UPDATE purchasedocument_log SET log_status=1,log_updatedate=" & CLRUtility.Utilitys.FormatDateTime(Now) & " WHERE id=" & log_id, objCnn)
@@ -353,18 +353,18 @@ Partial Public Class Inventory_EDI
     ''' </summary>
     Function sendDataToFTPServer(ByVal file_folder As String, ByVal file_name As String, ByVal ftp_server As String, ByVal ftp_user As String, ByVal ftp_pass As String, ByVal ftp_folder As String, ByRef result_text As String) As Boolean
         Dim result_flag As Boolean
-        Dim sendto_file As String
+        Dim ftp_url As String
         'var
-        Dim file_detail_path As String
+        Dim local_folder As String
         Dim dt As New Data.DataTable
         Dim config_text As String = ""
         Dim log_id As Integer
         log_id = Request.QueryString("log_id")
         result_flag = False
         If ftp_server <> "" And ftp_user <> "" And ftp_pass <> "" And ftp_folder <> "" And IsInsideAppData(file_folder, file_name) Then
-            sendto_file = "ftp://" & ftp_server & "/"
-            file_detail_path = Server.MapPath("~/App_Data//" & file_folder & "/")
-            If Documents.Document_GetFileFromFTP(sendto_file, ftp_folder, ftp_user, ftp_pass, file_name, file_detail_path, Documents.FTPOption.FTP_DEFAULT, result_text) Then
+            ftp_url = "ftp://" & ftp_server & "/"
+            local_folder = Server.MapPath("~/App_Data//" & file_folder & "/")
+            If Documents.Document_GetFileFromFTP(ftp_url, ftp_folder, ftp_user, ftp_pass, file_name, local_folder, Documents.FTPOption.FTP_DEFAULT, result_text) Then
 
                 objDB.sqlExecute("UPDATE purchasedocument_log SET log_status=1,log_updatedate=" & CLRUtility.Utilitys.FormatDateTime(Now) & " WHERE id=" & log_id, objCnn)
                 result_flag = True

@@ -75,7 +75,7 @@ Partial Public Class Inventory_EDI
                             If result_header Then
                                 ClientScript.RegisterStartupScript(Me.[GetType](), "myalert", "alert('!! ระบบส่งข้อมูลเรียบร้อยแล้ว');", True)
                             Else
-                                ClientScript.RegisterStartupScript(Me.[GetType](), "myalert", "alert('!! ระบบส่งข้อมูลไม่สำเสร็จ " & result_text.ToString() & "');", True)
+                                ClientScript.RegisterStartupScript(Me.[GetType](), "myalert", "alert('!! ระบบส่งข้อมูลไม่สำเสร็จ " & result_text & "');", True)
                             End If
                         Else
                             ClientScript.RegisterStartupScript(Me.[GetType](), "myalert", "alert('!! ระบบส่งข้อมูลไม่สำเสร็จ กรุณาตรวจสอบการตั้งค่า FTP อีกครั้ง.');", True)
@@ -292,19 +292,19 @@ Partial Public Class Inventory_EDI
                 send_data = t_value.Split(",")
                 send_detail_str = send_data(1)
                 detail_array = send_detail_str.Split("=")
-                ftp_server = detail_array(1).ToString()
+                ftp_server = detail_array(1)
 
                 send_detail_str = send_data(2)
                 detail_array = send_detail_str.Split("=")
-                ftp_user = detail_array(1).ToString()
+                ftp_user = detail_array(1)
 
                 send_detail_str = send_data(3)
                 detail_array = send_detail_str.Split("=")
-                ftp_pass = detail_array(1).ToString()
+                ftp_pass = detail_array(1)
 
                 send_detail_str = send_data(4)
                 detail_array = send_detail_str.Split("=")
-                ftp_folder = detail_array(1).ToString() & "/"
+                ftp_folder = detail_array(1) & "/"
 
             End If
 

@@ -11,7 +11,6 @@ Partial Public Class Inventory_EDI
 
     Dim objDB As New CDBUtil
     Dim objCnn As New MySql.Data.MySqlClient.MySqlConnection
-    Dim InvC As System.Globalization.CultureInfo
     Dim LangID As Integer = 2
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
@@ -46,7 +45,6 @@ Partial Public Class Inventory_EDI
                         Dim file_detail As String = ""
                         Dim file_folder As String = ""
                         Dim result_header As Boolean = False
-                        Dim result_detail As Boolean = False
                         Dim result_text As String = ""
                         Dim dt_po As New Data.DataTable
                         Dim MAINftp_server As String = ""
@@ -255,7 +253,6 @@ Partial Public Class Inventory_EDI
         Dim result_flag As Boolean
         Dim ftp_url As String
         'var
-        Dim config_text As String = ""
         Dim local_folder As String
         Dim ftp_server As String
         Dim ftp_folder As String
@@ -267,7 +264,6 @@ Partial Public Class Inventory_EDI
         ftp_folder = ""
         ftp_user = ""
         ftp_pass = ""
-        dt = New Data.DataTable
         'Get Param Value
         Dim log_id As Integer
         Dim send_detail_str As String
@@ -356,8 +352,6 @@ Partial Public Class Inventory_EDI
         Dim ftp_url As String
         'var
         Dim local_folder As String
-        Dim dt As New Data.DataTable
-        Dim config_text As String = ""
         Dim log_id As Integer
         log_id = Request.QueryString("log_id")
         result_flag = False
